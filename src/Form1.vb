@@ -1129,14 +1129,7 @@ Public Class Form1
                 ' unreadable named attribute is reported.
                 If pWyp.Pracownik.Atrybuty.Count > 0 Then
                     Try
-                        pAtr = pWyp.Pracownik.Atrybuty.Item(" OAT_NazwaKlasy = '" & pNazwaAtrybutu & "' ")
-                        ' Dots become commas and CDbl uses the current culture, so this relies on
-                        ' comma as the decimal separator. Example: "4500.50" becomes 4500.5. A
-                        ' value that will not parse lands in the catch and is reported as a
-                        ' missing attribute.
-                        pWartoscAtrybutu = CDbl(pAtr.WartoscDzien.Trim.Replace(".", ","))
-
-
+                        ' The key is read first, so a missing attribute is reported for this employee.
                         Select Case CStr(OdszukajPracownikaPo)
                             Case "Nazwisko i imię"
                                 pOptto = pWyp.Pracownik.NazwiskoImie
@@ -1148,6 +1141,12 @@ Public Class Form1
                                 pOptto = pWyp.Pracownik.Kod
 
                         End Select
+                        pAtr = pWyp.Pracownik.Atrybuty.Item(" OAT_NazwaKlasy = '" & pNazwaAtrybutu & "' ")
+                        ' Dots become commas and CDbl uses the current culture, so this relies on
+                        ' comma as the decimal separator. Example: "4500.50" becomes 4500.5. A
+                        ' value that will not parse lands in the catch and is reported as a
+                        ' missing attribute.
+                        pWartoscAtrybutu = CDbl(pAtr.WartoscDzien.Trim.Replace(".", ","))
 
 
                         ' For a repeated key (several payouts or same names), the first value read
