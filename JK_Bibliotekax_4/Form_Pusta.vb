@@ -31,7 +31,7 @@ Public Class Form_Opcje
         Visible = False
         AutoScroll = True
         BorderStyle = BorderStyle.FixedSingle
-        Size = New Size(690, 200)
+        Size = New Size(690, 180)
     End Sub
 
     Public Sub Pokaz()

@@ -24,7 +24,7 @@ Public Module JK_Funkcje_Graficzne
                                  Optional ByVal pWlasciciel As Object = Nothing) As DialogResult
         Dim pOkno As New Form With {.Name = "JK_Komunikat", .Text = IIf(pTytul = "", Application.ProductName, pTytul).ToString, _
                                     .BackColor = IIf(pTlo = _Tlo.Red, Color.LightCoral, Color.LightSkyBlue), .FormBorderStyle = FormBorderStyle.FixedDialog, _
-                                    .StartPosition = FormStartPosition.CenterScreen, .AutoSize = True, .MinimizeBox = False, .MaximizeBox = False}
+                                    .StartPosition = FormStartPosition.CenterScreen, .AutoSize = True, .AutoSizeMode = AutoSizeMode.GrowAndShrink, .Padding = New Padding(0, 0, 12, 12), .MinimizeBox = False, .MaximizeBox = False}
         pOkno.Controls.Add(New PictureBox With {.Image = IIf(pIkona = _Ikona.Error1, SystemIcons.Error, SystemIcons.Warning).ToBitmap, .Location = New Point(12, 12), .Size = New Size(32, 32)})
         Dim pEtykieta As New Label With {.Text = pTekst.Replace("|", vbCrLf), .AutoSize = True, .MaximumSize = New Size(560, 0), .Location = New Point(56, 12)}
         pOkno.Controls.Add(pEtykieta)

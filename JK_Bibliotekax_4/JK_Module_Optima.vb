@@ -16,7 +16,8 @@ Public Module JK_Module_Optima
 
     ''' <summary>
     ''' Logs in to the company chosen in the combo, else to the connected database, as the operator
-    ''' of the settings; False, with a message, when it cannot.
+    ''' of the settings; False, with a message, when it cannot. The further arguments are accepted as
+    ''' the callers pass them.
     ''' </summary>
     Public Function JK_CDN_Logowanie_OPT(ByVal pModuly As String, ByVal pTSCB As ToolStripComboBox, ByVal pAplikacja As CDNBase.ApplicationClass, ByRef pLogin As CDNBase.ILogin, _
                                          ByVal pPokaz_Okno As Boolean, ByVal pKlucz As Object, ByVal pCichy As Boolean) As Boolean

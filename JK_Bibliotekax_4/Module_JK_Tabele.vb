@@ -17,7 +17,8 @@ Public Module Module_JK_Tabele
 
     ''' <summary>
     ''' Opens the connection from the registry settings (written with their defaults, which point at
-    ''' this machine, where missing) and sets pForm.Tag to True, or to False when it cannot.
+    ''' this machine, where missing) and sets pForm.Tag to True, or to False when it cannot. pModuly
+    ''' names the program's Optima modules, which the connection does not need.
     ''' </summary>
     Public Sub Ustal_Connection(ByVal pForm As Form, ByVal pPokaz_Blad As Boolean, ByVal pModuly As String, ByVal pOtworz As Boolean)
         _Serwer = CStr(JK_Rejestry.Rejestr_OdczytajPath_DopiszJakNieMa("", "_Serwer", "localhost"))

@@ -294,10 +294,10 @@ DO 'BEGIN CREATE OPERATOR public.- (LEFTARG = timestamp, RIGHTARG = numeric, FUN
     End Function
 
     ' T-SQL to PostgreSQL, outside string literals: [names], N'', nvarchar, datetime, IDENTITY(s,i), ISNULL,
-    ' COUNT(..) as int, TOP n (a LIMIT at the end of its select's parentheses), sys.databases; then two
+    ' TOP n (a LIMIT at the end of its select's parentheses), sys.databases; then two
     ' ALTER TABLE forms.
     Function Translate(t As List(Of String)) As String
-        Dim depth = 0, tops As New Stack(Of (Integer, String)), counts As New Stack(Of Integer)
+        Dim depth = 0, tops As New Stack(Of (Integer, String))
         For i = 0 To t.Count - 1
             If t(i).StartsWith("[") Then t(i) = If(Regex.IsMatch(t(i), "^\[\w+]$"), t(i).Trim("["c, "]"c), """" & t(i).Substring(1, t(i).Length - 2) & """")
             If t(i).StartsWith("N'") Then t(i) = t(i).Substring(1)
@@ -306,7 +306,6 @@ DO 'BEGIN CREATE OPERATOR public.- (LEFTARG = timestamp, RIGHTARG = numeric, FUN
                 Case "NVARCHAR" : t(i) = "varchar"
                 Case "DATETIME" : t(i) = "timestamp"
                 Case "ISNULL" : t(i) = "coalesce"
-                Case "COUNT" : If Tok(t, j) = "(" Then counts.Push(depth + 1) ' COUNT gives int, as in SQL Server
                 Case "IDENTITY"
                     If Tok(t, j) = "(" Then
                         Dim a = Sig(t, j), b = Sig(t, Sig(t, a)), e = Sig(t, b)
@@ -324,7 +323,6 @@ DO 'BEGIN CREATE OPERATOR public.- (LEFTARG = timestamp, RIGHTARG = numeric, FUN
                 Case "(" : depth += 1
                 Case ")"
                     If tops.Count > 0 AndAlso tops.Peek().Item1 = depth Then t(i) = " LIMIT " & tops.Pop().Item2 & ")"
-                    If counts.Count > 0 AndAlso counts.Peek() = depth Then t(i) &= "::int" : counts.Pop()
                     depth -= 1
             End Select
         Next
