@@ -3,7 +3,7 @@
 # database and runs all tests under Mono and Xvfb; closes with "N passed, N failed".
 set -e
 cd "$(dirname "$0")"
-if ! command -v mono >/dev/null || ! command -v xvfb-run >/dev/null || ! command -v pg_ctlcluster >/dev/null; then
+if ! command -v mono >/dev/null || ! command -v xvfb-run >/dev/null || ! command -v pg_ctlcluster >/dev/null || ! command -v locale-gen >/dev/null; then
   apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq mono-complete xvfb xauth postgresql locales >/dev/null
 fi
 locale -a | grep -qi '^pl_PL.utf8' || { sed -i 's/^# *pl_PL.UTF-8/pl_PL.UTF-8/' /etc/locale.gen; locale-gen >/dev/null; }
