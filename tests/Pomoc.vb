@@ -42,7 +42,7 @@ Public Module Pomoc
         Return pForm.Controls.Find(pNazwa, True)(0)
     End Function
 
-    ''' <summary>The grid's rows as the user sees them, by the akronim of their employee.</summary>
+    ''' <summary>The grid's row of the employee with that akronim, as the user sees it.</summary>
     Public Function Wiersz(ByVal pForm As Form1, ByVal pAkronim As String) As DataGridViewRow
         Return Kontrolka(Of DataGridView)(pForm, "DGV").Rows.Cast(Of DataGridViewRow).FirstOrDefault(Function(r) r.Cells("PRI_Kod").Value = pAkronim)
     End Function
