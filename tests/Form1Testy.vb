@@ -94,22 +94,51 @@ Public Class Form1Testy
     End Sub
 
     <Fact>
-    Public Sub Przeliczanie_w_wersji_demo_nie_zmienia_wyplat()
-        Using f = Otworz()
-            f.Button_WczytajAtrybut.PerformClick()
-            Dim pPrzed As String = Sql("SELECT SUM(WPL_Wartosc) FROM CDN.Wyplaty") & "/" & Sql("SELECT SUM(WPE_Wartosc) FROM CDN.WypElementy")
-            f.Button_Zapisz.PerformClick()
-            Assert.Equal(pPrzed, Sql("SELECT SUM(WPL_Wartosc) FROM CDN.Wyplaty") & "/" & Sql("SELECT SUM(WPE_Wartosc) FROM CDN.WypElementy"))
-        End Using
+    Public Sub Przeliczanie_podnosi_dodatek_az_netto_osiagnie_cel()
+        Sql("UPDATE CDN.OAtrybuty SET OAT_Wartosc = '3410,75' WHERE OAT_PraId = 2")
+        Try
+            Using f = Otworz()
+                Kontrolka(Of ComboBox)(f, "ComboBox_Dodatek").SelectedIndex = 1
+                f.Button_WczytajAtrybut.PerformClick()
+                Dim pPrzed As String = Sql("SELECT SUM(WPL_Wartosc) FROM CDN.Wyplaty") & "/" & Sql("SELECT SUM(WPE_Wartosc) FROM CDN.WypElementy")
+                f.Button_Zapisz.PerformClick()
+                Assert.Equal(pPrzed, Sql("SELECT SUM(WPL_Wartosc) FROM CDN.Wyplaty") & "/" & Sql("SELECT SUM(WPE_Wartosc) FROM CDN.WypElementy"))
+
+                Module_JK_Licencja._Czy_Wersja_Demo = False
+                f.Button_Zapisz.PerformClick()
+                Assert.Equal(4500.5D, CDec(Sql("SELECT WPL_Wartosc FROM CDN.Wyplaty WHERE WPL_WplId = 1")))
+                Assert.Equal(1000.5D, CDec(Sql("SELECT WPE_Wartosc FROM CDN.WypElementy WHERE WPE_WplId = 1 AND WPE_TwpId = 52")))
+                Assert.Equal(3410.75D, CDec(Sql("SELECT WPL_Wartosc FROM CDN.Wyplaty WHERE WPL_WplId = 2")))
+                Assert.Equal(210.75D, CDec(Sql("SELECT WPE_Wartosc FROM CDN.WypElementy WHERE WPE_WplId = 2 AND WPE_TwpId = 52")))
+                Assert.Equal(3900D, CDec(Sql("SELECT WPL_Wartosc FROM CDN.Wyplaty WHERE WPL_WplId = 3")))
+                Assert.Equal(4500.5D, CDec(Wiersz(f, "A001").Cells("WPL_Wartosc").Value))
+                Dim pStatusy = CType(Application.OpenForms("Form_Status").Controls(0), ListView).Items.Cast(Of ListViewItem)
+                Assert.Contains(pStatusy, Function(s) s.ForeColor = Color.Orange AndAlso s.Text = "Dodaję dodatek: [PREM] Premia uznaniowa.")
+                Assert.Contains(pStatusy, Function(s) s.ForeColor = Color.Gray AndAlso s.Text = "Pomijam wypłatę (Wiśniewski Piotr) ponieważ cel wypłaty jest równy 0.")
+            End Using
+        Finally
+            Module_JK_Licencja._Czy_Wersja_Demo = True
+            Sql("UPDATE CDN.OAtrybuty SET OAT_Wartosc = '3200' WHERE OAT_PraId = 2; UPDATE CDN.Wyplaty SET WPL_Wartosc = 4000 WHERE WPL_WplId = 1; UPDATE CDN.Wyplaty SET WPL_Wartosc = 3200 WHERE WPL_WplId = 2; " &
+                "UPDATE CDN.WypElementy SET WPE_Wartosc = 500 WHERE WPE_WplId = 1 AND WPE_TwpId = 52; DELETE FROM CDN.WypElementy WHERE WPE_WplId = 2 AND WPE_TwpId = 52")
+        End Try
     End Sub
 
     <Fact>
-    Public Sub Wybor_firmy_ponizej_licencji_2_nic_nie_zmienia()
-        Using f = Otworz()
-            f.TSCB_Wielofirmowosc.Items.Add(New JK_Module_Optima.JK_Pozycja_Listy With {.value = "CDN_Inna"})
-            f.TSCB_Wielofirmowosc.SelectedIndex = f.TSCB_Wielofirmowosc.Items.Count - 1
-            Assert.Equal("CDN_Firma", Module_JK_Tabele.Connection_Baza.Database)
-            Assert.Equal(3, Kontrolka(Of DataGridView)(f, "DGV").Rows.Count)
-        End Using
+    Public Sub Wybor_firmy_laczy_z_jej_baza_tworzy_JK_KiP3_i_wczytuje_jej_listy()
+        Sql("INSERT INTO CDN.ListyPlac VALUES (9, 'EL/2026/12', '2026-12-31', 0, 2026, 12, 0)", "CDN_Filia")
+        Try
+            Using f = Otworz()
+                Module_JK_Licencja._Licencja_WersjaNr = 2
+                f.TSCB_Wielofirmowosc.SelectedItem = f.TSCB_Wielofirmowosc.Items.Cast(Of JK_Module_Optima.JK_Pozycja_Listy).First(Function(p) p.value = "CDN_Filia")
+                Assert.Equal("CDN_Filia", Module_JK_Tabele.Connection_Baza.Database)
+                Assert.Equal(6, CInt(Sql("SELECT COUNT(*) FROM INFORMATION_SCHEMA.COLUMNS WHERE LOWER(TABLE_NAME) = 'jk_kip3'", "CDN_Filia")))
+                Assert.Equal("EL/2026/12 [2026-12-31]", Kontrolka(Of ComboBox)(f, "ComboBox_ListyPlac").Text)
+                Assert.Equal(3, Kontrolka(Of ComboBox)(f, "ComboBox_ListyPlac").Items.Count)
+            End Using
+        Finally
+            Module_JK_Licencja._Licencja_WersjaNr = 1
+            Sql("DELETE FROM CDN.ListyPlac WHERE LPL_LplId = 9; DROP TABLE IF EXISTS dbo.JK_KiP3", "CDN_Filia")
+            JK_Rejestry.Rejestr_ZapiszPath("Aktualizacje tabel", "Aktualizacja tabeli JK_KiP3 [CDN_Filia] " & GetType(Form1).Assembly.GetName.Version.ToString, "Nie", False)
+        End Try
     End Sub
 End Class

@@ -47,8 +47,8 @@ Public Module Pomoc
         Return Kontrolka(Of DataGridView)(pForm, "DGV").Rows.Cast(Of DataGridViewRow).FirstOrDefault(Function(r) r.Cells("PRI_Kod").Value = pAkronim)
     End Function
 
-    Public Function Sql(ByVal pSql As String) As Object
-        Using pPolaczenie As New SqlConnection("Data Source=localhost;Initial Catalog=CDN_Firma;user id=sa;password=")
+    Public Function Sql(ByVal pSql As String, Optional ByVal pBaza As String = "CDN_Firma") As Object
+        Using pPolaczenie As New SqlConnection("Data Source=localhost;Initial Catalog=" & pBaza & ";user id=sa;password=")
             pPolaczenie.Open()
             Return New SqlCommand(pSql, pPolaczenie).ExecuteScalar
         End Using
