@@ -624,13 +624,13 @@ Public Class Form1
                                         pSesja.Save()
 
                                     End If
-                                    ' Errors while finding or adding the element are only
-                                    ' reported; the code then goes on with whatever pWypElement
-                                    ' holds.
+                                    ' Errors while finding or adding the element are reported
+                                    ' and the employee is skipped, as no element could be changed.
                                     oo()
 
                                 Catch ex As Exception
                                     Form_Status_Dodaj_Opis("#CBłąd! " & ex.Message, False, "", False, False)
+                                    Continue For
                                 End Try
 
                                 ' Reset for every employee, so that employee's first pass in
@@ -696,7 +696,7 @@ Public Class Form1
                             End Try
 
                         Catch ex As Exception
-                            Form_Status_Dodaj_Opis("#CPracownika " & pPracownik.Kod & " nie ma w liście płac!" & vbCrLf & vbCrLf & "Blad! => " & ex.Message, False, "", False, False)
+                            Form_Status_Dodaj_Opis("#CPracownika " & oItem.Cells("PRI_Kod").Value & " nie ma w liście płac!" & vbCrLf & vbCrLf & "Blad! => " & ex.Message, False, "", False, False)
 
                         End Try
 
@@ -994,7 +994,7 @@ Public Class Form1
         dlgFile.ShowDialog()
         Me.Refresh()
 
-        Dim pOleDbConnection As OleDb.OleDbConnection
+        Dim pOleDbConnection As OleDb.OleDbConnection = Nothing
 
         ' A cancelled dialog keeps the preset file name pattern, which is treated as no file
         ' chosen.
@@ -1067,6 +1067,8 @@ Public Class Form1
 
         Catch ex As Exception
 
+            ' A failed read also closes the workbook, so the file is not left locked.
+            If pOleDbConnection IsNot Nothing Then pOleDbConnection.Dispose()
             JK_Progres_Ukryj(JK_Progres)
             JK_Komunikat(_Tlo.Red, _Ikona.Error1, "Błąd", ex.Message, "", , "", , True, -1, DialogResult.OK, -1, "", , Nothing)
 
