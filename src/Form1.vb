@@ -30,7 +30,7 @@ Public Class Form1
     Private Szukaj_Dodatkow_Po As String = ""
     Private OdszukajPracownikaPo As String = ""
     Private ArkuszDodatkow As String = ""
-    Private DopusczalnaOdchylka As Integer = 0
+    Private DopuszczalnaOdchylka As Integer = 0
     Private AppGuidKey As String = ""
     Private pWhere As String = ""
 
@@ -169,7 +169,7 @@ Public Class Form1
         OdszukajPracownikaPo = CStr(JK_Rejestry.Rejestr_Odczytaj("W pliku pole Pracownik zawiera", False)).ToString.Trim
         ArkuszDodatkow = CStr(JK_Rejestry.Rejestr_Odczytaj("Nazwa arkusza do importu", False)).ToString.Trim
         ' The setting is stored as text and converted to Integer here; its unit is grosze.
-        DopusczalnaOdchylka = CStr(JK_Rejestry.Rejestr_Odczytaj("Dopuszczalna odchyłka Do wypłaty od Celu wypłaty (w groszach)", False)).ToString.Trim
+        DopuszczalnaOdchylka = CStr(JK_Rejestry.Rejestr_Odczytaj("Dopuszczalna odchyłka Do wypłaty od Celu wypłaty (w groszach)", False)).ToString.Trim
         Filtr_SQL_ListPlac = CStr(JK_Rejestry.Rejestr_Odczytaj("Filtr SQL (where) ograniczający wyświetlanie list płac (tabela ListyPlac)", False)).ToString.Trim
         Lista_Dodatkow = CStr(JK_Rejestry.Rejestr_Odczytaj("Lista dodatków do wyświetlenia rozdzielona średnikiem", False)).ToString.Trim
         ' Chooses which CDN.TypWyplata column the names in the list are matched against: full name
@@ -535,7 +535,7 @@ Public Class Form1
 
 
             Dim pPracownik As CDNPrac.Pracownik
-            Dim keys As Integer = 1
+            Dim pPrzebieg As Integer = 1
             For Each oItem As DataGridViewRow In DGV.Rows
 
                 ' JK_KiP3_Kwota comes from isnull(...,0), so employees with no row from the file
@@ -546,7 +546,7 @@ Public Class Form1
                     ' The tolerance is stored in grosze, so it is divided by 100 to compare in
                     ' złoty. Example: 5 gives 0.05, so a target of 4500.00 against a net of
                     ' 4499.96 is skipped.
-                    If oItem.Cells("JK_KiP3_Kwota").Value <> oItem.Cells("WPL_Wartosc").Value And Math.Abs(oItem.Cells("JK_KiP3_Kwota").Value - oItem.Cells("WPL_Wartosc").Value) > DopusczalnaOdchylka / 100 Then
+                    If oItem.Cells("JK_KiP3_Kwota").Value <> oItem.Cells("WPL_Wartosc").Value And Math.Abs(oItem.Cells("JK_KiP3_Kwota").Value - oItem.Cells("WPL_Wartosc").Value) > DopuszczalnaOdchylka / 100 Then
                         Dim pPrzebiegi As Integer = 0
                         JK_Redukuj_Pamiec()
                         Application.DoEvents()
@@ -634,22 +634,19 @@ Public Class Form1
                                 End Try
 
                                 ' Reset for every employee, so that employee's first pass in
-                                ' PrzeliczWatosciDodatku starts from the gap alone.
-                                keys = 1
+                                ' PrzeliczWartosciDodatku starts from the gap alone.
+                                pPrzebieg = 1
 
                                 Dim pDifBefore As Double = Math.Abs(oItem.Cells("JK_KiP3_Kwota").Value - oItem.Cells("WPL_Wartosc").Value)
-                                ' Despite the name, this holds the payout's current net value
-                                ' (Wartosc) after the component was found or added, not a
-                                ' difference.
-                                Dim pDifAfter As Double = System.Convert.ToDouble(pWyp.Wartosc)
+                                Dim pWartoscWyplaty As Double = System.Convert.ToDouble(pWyp.Wartosc)
 
                                 ' The loop below can only raise the payout, so a net already above
                                 ' target is reported and left unchanged.
-                                If pDifAfter > pCel Then
+                                If pWartoscWyplaty > pCel Then
                                     Form_Status_Dodaj_Opis("#SPomijam wypłatę (" & oItem.Cells("Nazwisko").Value & ") ponieważ cel wypłaty jest mniejszy niż wypłata.", False, "", False, False)
-                                ElseIf pDifBefore < DopusczalnaOdchylka / 100 And pDifBefore > DopusczalnaOdchylka / 100 Then
-                                    Form_Status_Dodaj_Opis("#NPomijam wypłatę (" & oItem.Cells("Nazwisko").Value & ") ponieważ wypłata mieści się w dozwolonej odchyłce (" & Format(DopusczalnaOdchylka / 100, "##0.00") & ").", False, "", False, False)
-                                ElseIf pDifAfter = pCel Then
+                                ElseIf pDifBefore < DopuszczalnaOdchylka / 100 And pDifBefore > DopuszczalnaOdchylka / 100 Then
+                                    Form_Status_Dodaj_Opis("#NPomijam wypłatę (" & oItem.Cells("Nazwisko").Value & ") ponieważ wypłata mieści się w dozwolonej odchyłce (" & Format(DopuszczalnaOdchylka / 100, "##0.00") & ").", False, "", False, False)
+                                ElseIf pWartoscWyplaty = pCel Then
                                     Form_Status_Dodaj_Opis("#ZPomijam wypłatę (" & oItem.Cells("Nazwisko").Value & ") ponieważ cel wypłaty = wypłata.", False, "", False, False)
                                 Else
                                     Form_Status_Dodaj_Opis("Przeliczam element dla : [" & pPracownik.Kod & "] " & pPracownik.NazwiskoImie, False, "", False, False)
@@ -662,8 +659,8 @@ Public Class Form1
                                     ' once net is at or above pCel, which is why payouts already
                                     ' above target are turned away earlier.
                                     Do Until System.Convert.ToDouble(pWyp.Wartosc) >= pCel
-                                        pWypElement.Wartosc = PrzeliczWatosciDodatku(keys, System.Convert.ToDouble(pWyp.Wartosc), pCel, System.Convert.ToDouble(pWypElement.Wartosc))
-                                        keys += 1
+                                        pWypElement.Wartosc = PrzeliczWartosciDodatku(pPrzebieg, System.Convert.ToDouble(pWyp.Wartosc), pCel, System.Convert.ToDouble(pWypElement.Wartosc))
+                                        pPrzebieg += 1
                                         pWyp.PrzeliczWartosc()
                                         pPoliczPodatki.Przelicz()
                                     Loop
@@ -730,7 +727,7 @@ Public Class Form1
     ''' Example: target 5000, net 4200 gives 800 on pass 1. If tax then leaves net at 4650, pass 2
     ''' gives 800 + 350 = 1150.
     ''' </summary>
-    Private Function PrzeliczWatosciDodatku(ByVal _Przebieg As Integer, ByVal _Wyplata As Double, ByVal _Cel As Double, ByVal _Dodatek As Double) As Double
+    Private Function PrzeliczWartosciDodatku(ByVal _Przebieg As Integer, ByVal _Wyplata As Double, ByVal _Cel As Double, ByVal _Dodatek As Double) As Double
         Dim pDodatek As Double = 0
 
         If _Przebieg = 1 Then
@@ -739,7 +736,7 @@ Public Class Form1
             pDodatek = _Dodatek + (_Cel - _Wyplata)
 
         End If
-        PrzeliczWatosciDodatku = pDodatek
+        PrzeliczWartosciDodatku = pDodatek
     End Function
     ''' <summary>
     ''' Fills both combos, with lists newest first by document date, and warns when either is empty.
@@ -796,7 +793,7 @@ Public Class Form1
     Private Sub Wczytaj_Wyplaty()
         If _load = True Then Exit Sub
 
-        ustwa_Where()
+        ustaw_Where()
 
 
         pKolumny.Zmien_Parametry_Kolumny(DGV, "WPE_Wartosc", Nothing, Nothing, Nothing, Nothing, "ISNULL ((SELECT SUM(WPE_Wartosc) AS Expr1 FROM CDN.WypElementy AS WypElementy_1 WHERE (WPE_PraId = PRA_PraId) AND (WPE_WplId = WPL_WplId) AND (WPE_TwpId = " & ComboBox_Dodatek.SelectedValue & ")), 0)", Nothing, Nothing, False, Nothing, Nothing)
@@ -815,12 +812,12 @@ Public Class Form1
     Private Sub Button_OdswiezLP_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button_OdswiezLP.Click
 
         odswiezanie = True
-        Dim tmp1 As String = ComboBox_ListyPlac.Text
-        Dim tmp2 As String = ComboBox_Dodatek.Text
+        Dim pListaPlac As String = ComboBox_ListyPlac.Text
+        Dim pDodatek As String = ComboBox_Dodatek.Text
         wczytaj_listy_plac()
 
-        ComboBox_ListyPlac.Text = tmp1
-        ComboBox_Dodatek.Text = tmp2
+        ComboBox_ListyPlac.Text = pListaPlac
+        ComboBox_Dodatek.Text = pDodatek
         JKDGV.Odswiez_DGV(True, Nothing, False)
 
         odswiezanie = False
@@ -846,7 +843,7 @@ Public Class Form1
     ''' <summary>
     ''' Rebuilds the same filter as Form1_Load; the two must stay identical.
     ''' </summary>
-    Private Sub ustwa_Where()
+    Private Sub ustaw_Where()
         pWhere = ""
 
         pWhere &= " (WPL_LplId = " & IIf(IsNothing(ComboBox_ListyPlac.SelectedValue), -1, ComboBox_ListyPlac.SelectedValue) & ") "
@@ -875,12 +872,11 @@ Public Class Form1
     Private Sub DGV_RowPrePaint(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewRowPrePaintEventArgs) Handles DGV.RowPrePaint
 
         If e.RowIndex > -1 Then
-            ' Despite its name, this is the absolute difference between target and net in złoty.
-            Dim liczba_dni As Double = Math.Abs(DGV.Rows(e.RowIndex).Cells("JK_KiP3_Kwota").Value - DGV.Rows(e.RowIndex).Cells("WPL_Wartosc").Value)
+            Dim pRoznica As Double = Math.Abs(DGV.Rows(e.RowIndex).Cells("JK_KiP3_Kwota").Value - DGV.Rows(e.RowIndex).Cells("WPL_Wartosc").Value)
 
 
             ' A zero target is never green or blue, even when the net is also zero.
-            If liczba_dni = 0 And DGV.Rows(e.RowIndex).Cells("JK_KiP3_Kwota").Value <> 0 Then
+            If pRoznica = 0 And DGV.Rows(e.RowIndex).Cells("JK_KiP3_Kwota").Value <> 0 Then
                 For Each pCell As DataGridViewCell In DGV.Rows(e.RowIndex).Cells
                     ' Only cells on screen are styled; the rest are styled as they scroll into
                     ' view.
@@ -891,7 +887,7 @@ Public Class Form1
 
                     End If
                 Next
-            ElseIf liczba_dni <> 0 And liczba_dni < DopusczalnaOdchylka / 100 And DGV.Rows(e.RowIndex).Cells("JK_KiP3_Kwota").Value <> 0 Then
+            ElseIf pRoznica <> 0 And pRoznica < DopuszczalnaOdchylka / 100 And DGV.Rows(e.RowIndex).Cells("JK_KiP3_Kwota").Value <> 0 Then
                 For Each pCell As DataGridViewCell In DGV.Rows(e.RowIndex).Cells
                     If pCell.Displayed = True Then
                         pCell.Style.BackColor = Color.LightBlue
@@ -946,7 +942,7 @@ Public Class Form1
     ''' </summary>
     Private Sub TSCB_Wielofirmowosc_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
         If _Licencja_WersjaNr > 1 Then
-            Dim pConen As String = "Data Source=" + _Serwer + ";Initial Catalog=" + TSCB_Wielofirmowosc.SelectedItem.value + ";" + _
+            Dim pConnectionString As String = "Data Source=" + _Serwer + ";Initial Catalog=" + TSCB_Wielofirmowosc.SelectedItem.value + ";" + _
                                         IIf(_Serwer_Integrated_Security = True, "Integrated Security=True", "user id=" & _Serwer_User & ";password=" & _Serwer_Haslo).ToString
 
 
@@ -955,7 +951,7 @@ Public Class Form1
                 Module_JK_Tabele.Connection_Baza.Close()
             Catch ex As Exception : End Try
 
-            Module_JK_Tabele.Connection_Baza = New SqlClient.SqlConnection(pConen)
+            Module_JK_Tabele.Connection_Baza = New SqlClient.SqlConnection(pConnectionString)
             Module_JK_Tabele.Connection_Baza.Open()
             Module_JK_Tabele.Tabela_WykonajPolecenie_Baza_Command = New SqlClient.SqlCommand
             Module_JK_Tabele.Tabela_WykonajPolecenie_Baza_Command.Connection = Module_JK_Tabele.Connection_Baza
@@ -1058,7 +1054,7 @@ Public Class Form1
 
 
             ' The filter is rebuilt before the refresh so the grid picks up the new staging rows.
-            ustwa_Where()
+            ustaw_Where()
             JKDGV.Usun_Filtry_DGV()
             JKDGV.Odswiez_DGV(True, Nothing, False)
 
@@ -1117,10 +1113,10 @@ Public Class Form1
             Dim pWyplaty As CDNWypb.Wyplaty = pSesja.CreateObject("CDNWyplaty.Wyplaty")
 
 
-            Dim pSumaAtrubrutow As New Dictionary(Of String, Double)
+            Dim pWartosciAtrybutow As New Dictionary(Of String, Double)
             Dim pWartoscAtrybutu As Double = 0
             Dim pAtr As OP_KALB2Lib.Atrybut
-            Dim pOptto As String = ""
+            Dim pKluczPracownika As String = ""
             Dim pNazwaAtrybutu As String = CStr(JK_Rejestry.Rejestr_Odczytaj("Nazwa atrybutu z oczekiwaną wypłatą netto", False)).ToString.Trim
 
 
@@ -1134,13 +1130,13 @@ Public Class Form1
                         ' The key is read first, so a missing attribute is reported for this employee.
                         Select Case CStr(OdszukajPracownikaPo)
                             Case "Nazwisko i imię"
-                                pOptto = pWyp.Pracownik.NazwiskoImie
+                                pKluczPracownika = pWyp.Pracownik.NazwiskoImie
 
                             Case "Imię i nazwisko"
-                                pOptto = pWyp.Pracownik.ImieNazwisko
+                                pKluczPracownika = pWyp.Pracownik.ImieNazwisko
 
                             Case Else
-                                pOptto = pWyp.Pracownik.Kod
+                                pKluczPracownika = pWyp.Pracownik.Kod
 
                         End Select
                         pAtr = pWyp.Pracownik.Atrybuty.Item(" OAT_NazwaKlasy = '" & pNazwaAtrybutu & "' ")
@@ -1153,14 +1149,14 @@ Public Class Form1
 
                         ' For a repeated key (several payouts or same names), the first value read
                         ' is kept.
-                        If pSumaAtrubrutow.ContainsKey(pOptto) = False Then
-                            pSumaAtrubrutow.Add(pOptto, pWartoscAtrybutu)
+                        If pWartosciAtrybutow.ContainsKey(pKluczPracownika) = False Then
+                            pWartosciAtrybutow.Add(pKluczPracownika, pWartoscAtrybutu)
                         End If
 
                     Catch ex As Exception
 
                         oo()
-                        Form_Status_Dodaj_Opis("#P    pracownik: " & pOptto & " nie ma atrybutu: " & pNazwaAtrybutu, False, "", False, False)
+                        Form_Status_Dodaj_Opis("#P    pracownik: " & pKluczPracownika & " nie ma atrybutu: " & pNazwaAtrybutu, False, "", False, False)
 
                     End Try
 
@@ -1171,7 +1167,7 @@ Public Class Form1
 
 
             '--Wpis do tabeli
-            For Each pKeys As KeyValuePair(Of String, Double) In pSumaAtrubrutow
+            For Each pKeys As KeyValuePair(Of String, Double) In pWartosciAtrybutow
                 ' Zero amounts are not stored, so those employees show a target of 0 and are
                 ' skipped by the recalculation.
                 If pKeys.Value <> 0 Then
@@ -1190,7 +1186,7 @@ Public Class Form1
 
             Next
 
-            ustwa_Where()
+            ustaw_Where()
             JKDGV.Usun_Filtry_DGV()
             JKDGV.Odswiez_DGV(True, Nothing, False)
 

@@ -87,8 +87,8 @@ Public Class Zasady
     <Fact>
     Public Sub Przeliczenie_dodatku_pierwszy_przebieg_bierze_roznice_kolejne_ja_dodaja()
         Using f = Otworz()
-            Assert.Equal(800.0, Wywolaj(f, "PrzeliczWatosciDodatku", 1, 4200.0, 5000.0, 123.0))
-            Assert.Equal(1150.0, Wywolaj(f, "PrzeliczWatosciDodatku", 2, 4650.0, 5000.0, 800.0))
+            Assert.Equal(800.0, Wywolaj(f, "PrzeliczWartosciDodatku", 1, 4200.0, 5000.0, 123.0))
+            Assert.Equal(1150.0, Wywolaj(f, "PrzeliczWartosciDodatku", 2, 4650.0, 5000.0, 800.0))
         End Using
     End Sub
 
