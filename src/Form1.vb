@@ -100,7 +100,7 @@ Public Class Form1
         ' The registry flag is keyed by database and application version, so the schema steps run
         ' again after a version change or for another company database. When the flag is missing
         ' it is written as "Nie".
-        If CStr(JK_Bibliotekax_4.JK_Rejestry.Rejestr_OdczytajPath_DopiszJakNieMa("Aktualizacje tabel", "Aktualizacja tabeli JK_KiP3 [" & pDB & "] " & My.Application.Info.Version.ToString, "Nie")).ToString.Trim.ToUpper = "NIE" Then
+        If CStr(JK_Bibliotekax_4.JK_Rejestry.Rejestr_OdczytajPath_DopiszJakNieMa("Aktualizacje tabel", "Aktualizacja tabeli JK_KiP3 [" & pDB & "] " & My.Application.Info.Version.ToString, "Nie")).Trim.ToUpper = "NIE" Then
             JK_Form_Aktualizacja_Tabel_Module.JK_Form_Aktualizacja_Tabel_AddInfo("Aktualizacja tabeli JK_KiP3...", False)
 
             If Tabela_Dodaj_Jak_Nie_Ma("dbo", pDB, "JK_KiP3", "JK_KiP3_ID") = -1 Then
@@ -166,15 +166,15 @@ Public Class Form1
         ' The key is new for every run of the form and tags staging rows as belonging to this
         ' instance.
         AppGuidKey = Guid.NewGuid.ToString
-        OdszukajPracownikaPo = CStr(JK_Rejestry.Rejestr_Odczytaj("W pliku pole Pracownik zawiera", False)).ToString.Trim
-        ArkuszDodatkow = CStr(JK_Rejestry.Rejestr_Odczytaj("Nazwa arkusza do importu", False)).ToString.Trim
+        OdszukajPracownikaPo = CStr(JK_Rejestry.Rejestr_Odczytaj("W pliku pole Pracownik zawiera", False)).Trim
+        ArkuszDodatkow = CStr(JK_Rejestry.Rejestr_Odczytaj("Nazwa arkusza do importu", False)).Trim
         ' The setting is stored as text and converted to Integer here; its unit is grosze.
-        DopuszczalnaOdchylka = CStr(JK_Rejestry.Rejestr_Odczytaj("Dopuszczalna odchyłka Do wypłaty od Celu wypłaty (w groszach)", False)).ToString.Trim
-        Filtr_SQL_ListPlac = CStr(JK_Rejestry.Rejestr_Odczytaj("Filtr SQL (where) ograniczający wyświetlanie list płac (tabela ListyPlac)", False)).ToString.Trim
-        Lista_Dodatkow = CStr(JK_Rejestry.Rejestr_Odczytaj("Lista dodatków do wyświetlenia rozdzielona średnikiem", False)).ToString.Trim
+        DopuszczalnaOdchylka = CStr(JK_Rejestry.Rejestr_Odczytaj("Dopuszczalna odchyłka Do wypłaty od Celu wypłaty (w groszach)", False)).Trim
+        Filtr_SQL_ListPlac = CStr(JK_Rejestry.Rejestr_Odczytaj("Filtr SQL (where) ograniczający wyświetlanie list płac (tabela ListyPlac)", False)).Trim
+        Lista_Dodatkow = CStr(JK_Rejestry.Rejestr_Odczytaj("Lista dodatków do wyświetlenia rozdzielona średnikiem", False)).Trim
         ' Chooses which CDN.TypWyplata column the names in the list are matched against: full name
         ' or shortcut.
-        Szukaj_Dodatkow_Po = IIf(CStr(JK_Rejestry.Rejestr_Odczytaj("Szukaj w liście dodatków wg:", False)).ToString.Trim.ToUpper = "Nazwy".ToUpper, "TWP_NazwaPelna", "TWP_Skrot")
+        Szukaj_Dodatkow_Po = IIf(CStr(JK_Rejestry.Rejestr_Odczytaj("Szukaj w liście dodatków wg:", False)).Trim.ToUpper = "Nazwy".ToUpper, "TWP_NazwaPelna", "TWP_Skrot")
 
         Dim pSql As String = ""
 
@@ -444,7 +444,7 @@ Public Class Form1
         ' in Button_WczytajAtrybut the same setting choosing NazwiskoImie, ImieNazwisko or Kod. A
         ' LEFT join keeps payouts with no staging row, which then show the placeholder text and a
         ' target of 0. Two staging rows with the same key duplicate the payout row in the grid.
-        Select Case CStr(OdszukajPracownikaPo)
+        Select Case OdszukajPracownikaPo
             Case "Nazwisko i imię"
                 pSQL_from &= " LEFT OUTER JOIN JK_KiP3 ON CDN.Pracidx.PRI_Nazwisko + ' ' + CDN.Pracidx.PRI_Imie1  = JK_KiP3.JK_KiP3_Pracownik"
             Case "Imię i nazwisko"
@@ -638,7 +638,7 @@ Public Class Form1
                                 pPrzebieg = 1
 
                                 Dim pDifBefore As Double = Math.Abs(oItem.Cells("JK_KiP3_Kwota").Value - oItem.Cells("WPL_Wartosc").Value)
-                                Dim pWartoscWyplaty As Double = System.Convert.ToDouble(pWyp.Wartosc)
+                                Dim pWartoscWyplaty As Double = pWyp.Wartosc
 
                                 ' The loop below can only raise the payout, so a net already above
                                 ' target is reported and left unchanged.
@@ -658,8 +658,8 @@ Public Class Form1
                                     ' of the next pass already includes tax. The loop only exits
                                     ' once net is at or above pCel, which is why payouts already
                                     ' above target are turned away earlier.
-                                    Do Until System.Convert.ToDouble(pWyp.Wartosc) >= pCel
-                                        pWypElement.Wartosc = PrzeliczWartosciDodatku(pPrzebieg, System.Convert.ToDouble(pWyp.Wartosc), pCel, System.Convert.ToDouble(pWypElement.Wartosc))
+                                    Do Until pWyp.Wartosc >= pCel
+                                        pWypElement.Wartosc = PrzeliczWartosciDodatku(pPrzebieg, pWyp.Wartosc, pCel, pWypElement.Wartosc)
                                         pPrzebieg += 1
                                         pWyp.PrzeliczWartosc()
                                         pPoliczPodatki.Przelicz()
@@ -899,7 +899,7 @@ Public Class Form1
                 Next
             Else
 
-                If (DGV.Rows(e.RowIndex).Cells("JK_KiP3_Pracownik").Value & "").ToString.Trim = "Brak pracownika w pliku lub NIE wczytany plik!" Then
+                If (DGV.Rows(e.RowIndex).Cells("JK_KiP3_Pracownik").Value & "").Trim = "Brak pracownika w pliku lub NIE wczytany plik!" Then
                     If DGV.Rows(e.RowIndex).Cells("JK_KiP3_Pracownik").Displayed = False Then
                         JKDGV.Pokaz_Kolumne("JK_KiP3_Pracownik")
                     End If
@@ -909,7 +909,7 @@ Public Class Form1
 
                 End If
 
-                If (DGV.Rows(e.RowIndex).Cells("WPE_Nazwa").Value & "").ToString.Trim = "Brak dodatku" Then
+                If (DGV.Rows(e.RowIndex).Cells("WPE_Nazwa").Value & "").Trim = "Brak dodatku" Then
                     If DGV.Rows(e.RowIndex).Cells("WPE_Nazwa").Displayed = False Then
                         JKDGV.Pokaz_Kolumne("WPE_Nazwa")
                     End If
@@ -1032,13 +1032,13 @@ Public Class Form1
                 With pdt.Rows(i)
                     ' The sheet must have columns named Pracownik and Kwota; a missing column
                     ' throws and is shown as an error. Rows with either value blank are skipped.
-                    If (.Item("Pracownik") & "").ToString.Trim <> "" And (.Item("Kwota") & "").ToString.Trim <> "" Then
+                    If (.Item("Pracownik") & "").Trim <> "" And (.Item("Kwota") & "").Trim <> "" Then
                         pKey += 1
                         pKeyROW += 1
                         ' Commas become dots because Val only accepts '.', and the invariant
                         ' culture keeps '.' in the SQL literal. Example: "4500,50" is stored as
                         ' 4500.5. Duplicate employees are all inserted.
-                        Tabela_Insert("dbo.JK_KIP3", "JK_KiP3_Pracownik, JK_KiP3_Kwota, JK_KiP3_Guid, JK_KiP3_Stanowisko", "'" & (.Item("Pracownik") & "").ToString.Trim.Replace("'", "''") & "'," & Val(.Item("Kwota").ToString.Replace(",", ".")).ToString(Globalization.CultureInfo.InvariantCulture) & ",'" & AppGuidKey & "','" & My.User.Name.Replace("'", "''") & "' ", "JK_KiP3_ID", "JK_KiP3_ID", False, 0)
+                        Tabela_Insert("dbo.JK_KIP3", "JK_KiP3_Pracownik, JK_KiP3_Kwota, JK_KiP3_Guid, JK_KiP3_Stanowisko", "'" & (.Item("Pracownik") & "").Trim.Replace("'", "''") & "'," & Val(.Item("Kwota").ToString.Replace(",", ".")).ToString(Globalization.CultureInfo.InvariantCulture) & ",'" & AppGuidKey & "','" & My.User.Name.Replace("'", "''") & "' ", "JK_KiP3_ID", "JK_KiP3_ID", False, 0)
                         oo()
 
                     End If
@@ -1117,7 +1117,7 @@ Public Class Form1
             Dim pWartoscAtrybutu As Double = 0
             Dim pAtr As OP_KALB2Lib.Atrybut
             Dim pKluczPracownika As String = ""
-            Dim pNazwaAtrybutu As String = CStr(JK_Rejestry.Rejestr_Odczytaj("Nazwa atrybutu z oczekiwaną wypłatą netto", False)).ToString.Trim
+            Dim pNazwaAtrybutu As String = CStr(JK_Rejestry.Rejestr_Odczytaj("Nazwa atrybutu z oczekiwaną wypłatą netto", False)).Trim
 
 
             For Each pItem As DataRow In pListaPracownikow.Rows
@@ -1128,7 +1128,7 @@ Public Class Form1
                 If pWyp.Pracownik.Atrybuty.Count > 0 Then
                     Try
                         ' The key is read first, so a missing attribute is reported for this employee.
-                        Select Case CStr(OdszukajPracownikaPo)
+                        Select Case OdszukajPracownikaPo
                             Case "Nazwisko i imię"
                                 pKluczPracownika = pWyp.Pracownik.NazwiskoImie
 
@@ -1175,7 +1175,7 @@ Public Class Form1
                     pKeyROW += 1
                     ' The decimal comma of the current culture is turned into a dot for the SQL
                     ' literal. Example: 4500,5 becomes 4500.5.
-                    Tabela_Insert("dbo.JK_KIP3", "JK_KiP3_Pracownik, JK_KiP3_Kwota, JK_KiP3_Guid, JK_KiP3_Stanowisko", "'" & CStr(pKeys.Key & "".ToString).Trim.Replace("'", "''") & "'," & pKeys.Value.ToString.Replace(",", ".") & ",'" & AppGuidKey & "','" & My.User.Name.Replace("'", "''") & "' ", "JK_KiP3_ID", "JK_KiP3_ID", False, 0)
+                    Tabela_Insert("dbo.JK_KIP3", "JK_KiP3_Pracownik, JK_KiP3_Kwota, JK_KiP3_Guid, JK_KiP3_Stanowisko", "'" & pKeys.Key.Trim.Replace("'", "''") & "'," & pKeys.Value.ToString.Replace(",", ".") & ",'" & AppGuidKey & "','" & My.User.Name.Replace("'", "''") & "' ", "JK_KiP3_ID", "JK_KiP3_ID", False, 0)
 
                 End If
 
