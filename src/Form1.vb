@@ -88,8 +88,6 @@ Public Class Form1
     ''' purges old staging rows. Returns False only if a create or alter step returns -1.
     ''' </summary>
     Function Sprawdz_Tabele_KiP3() As Boolean
-        Dim pOK As Boolean = False
-
         Dim pDB As String = ""
         ' Takes the database name from the connection string. Example: "Data Source=S;Initial
         ' Catalog=Firma;User id=u" gives "Firma".
@@ -149,9 +147,7 @@ Public Class Form1
 
         If IsNothing(JK_Form_Aktualizacja_Tabel_Module.JK_Form_Aktualizacja_Tabel_Form) = False Then JK_Form_Aktualizacja_Tabel_Module.JK_Form_Aktualizacja_Tabel_Form.Close()
 
-        pOK = True
-
-        Return pOK
+        Return True
 
     End Function
     Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
@@ -435,7 +431,6 @@ Public Class Form1
 
         Dim pSQL_from As String = ""
 
-        pSQL_from = ""
         pSQL_from = " CDN.Wyplaty  "
         pSQL_from &= " INNER JOIN CDN.PracKod ON CDN.Wyplaty.WPL_PraId = CDN.PracKod.PRA_PraId  "
         pSQL_from &= " INNER JOIN CDN.Pracidx ON CDN.PracKod.PRA_PraId = CDN.Pracidx.PRI_PraId  "
@@ -483,15 +478,10 @@ Public Class Form1
 
         JKDGV.Ukryj_Menu_Tylko_Odczyt_Danych()
 
-        Dim pKolumny1 As New JK_Bibliotekax_4.JKDGV_Class.Kolumny_Class
-        pKolumny1 = pKolumny
-
         ' These calls replace the component subqueries defined above with ones for the component
         ' selected in ComboBox_Dodatek, before the first refresh.
-        pKolumny1.Zmien_Parametry_Kolumny(DGV, "WPE_Wartosc", SQL_DataColumn_Select:="ISNULL ((SELECT SUM(WPE_Wartosc) AS Expr1 FROM CDN.WypElementy AS WypElementy_1 WHERE (WPE_PraId = PRA_PraId) AND (WPE_WplId = WPL_WplId) AND (WPE_TwpId = " & ComboBox_Dodatek.SelectedValue & ")), 0)")
-        Dim pKolumny2 As New JK_Bibliotekax_4.JKDGV_Class.Kolumny_Class
-        pKolumny2 = pKolumny
-        pKolumny2.Zmien_Parametry_Kolumny(DGV, "WPE_Nazwa", SQL_DataColumn_Select:="ISNULL ((SELECT TOP (1) WPE_Nazwa FROM CDN.WypElementy AS WypElementy_1 WHERE (WPE_PraId = PRA_PraId) AND (WPE_WplId = WPL_WplId) AND (WPE_TwpId = " & ComboBox_Dodatek.SelectedValue & ")), 'Brak dodatku')")
+        pKolumny.Zmien_Parametry_Kolumny(DGV, "WPE_Wartosc", SQL_DataColumn_Select:="ISNULL ((SELECT SUM(WPE_Wartosc) AS Expr1 FROM CDN.WypElementy AS WypElementy_1 WHERE (WPE_PraId = PRA_PraId) AND (WPE_WplId = WPL_WplId) AND (WPE_TwpId = " & ComboBox_Dodatek.SelectedValue & ")), 0)")
+        pKolumny.Zmien_Parametry_Kolumny(DGV, "WPE_Nazwa", SQL_DataColumn_Select:="ISNULL ((SELECT TOP (1) WPE_Nazwa FROM CDN.WypElementy AS WypElementy_1 WHERE (WPE_PraId = PRA_PraId) AND (WPE_WplId = WPL_WplId) AND (WPE_TwpId = " & ComboBox_Dodatek.SelectedValue & ")), 'Brak dodatku')")
 
         JKDGV.Odswiez_DGV()
 
@@ -547,7 +537,6 @@ Public Class Form1
                     ' złoty. Example: 5 gives 0.05, so a target of 4500.00 against a net of
                     ' 4499.96 is skipped.
                     If oItem.Cells("JK_KiP3_Kwota").Value <> oItem.Cells("WPL_Wartosc").Value And Math.Abs(oItem.Cells("JK_KiP3_Kwota").Value - oItem.Cells("WPL_Wartosc").Value) > DopuszczalnaOdchylka / 100 Then
-                        Dim pPrzebiegi As Integer = 0
                         JK_Redukuj_Pamiec()
                         Application.DoEvents()
 
